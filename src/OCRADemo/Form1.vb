@@ -44,7 +44,7 @@ Public Class Form1
 
             result = OCRADemo.OCRADemo.OCRA_Read(Session, hClipMemory, 0)
 
-            If result <> 0 Then
+            If result <> OCRADemo.OCRADemo.OCRA_OK Then
                 MsgBox("Error " & result)
             End If
 
