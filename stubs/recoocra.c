@@ -91,7 +91,7 @@ int OCRA_Done(int Session_)
    RGB rows, or gives NULL for one that can't be read. */
 static unsigned char *readDib(const unsigned char *dib, int size, int *width, int *height)
 {
-    int headerSize, bits, compression, colors, stride, x, y;
+    int headerSize, bits, compression, colors, stride, topDown, x, y;
     const unsigned char *palette, *pixels, *row, *pixel;
     unsigned char *rgb, *out;
     unsigned int index;
@@ -100,6 +100,8 @@ static unsigned char *readDib(const unsigned char *dib, int size, int *width, in
         return NULL;
     headerSize = word(dib, 4);
     *width = (int)word(dib + 4, 4);
+    /* A negative height stores the rows top-down, a positive one bottom-up. */
+    topDown = (int)word(dib + 8, 4) < 0;
     *height = abs((int)word(dib + 8, 4));
     bits = word(dib + 14, 2);
     compression = word(dib + 16, 4);
@@ -115,8 +117,7 @@ static unsigned char *readDib(const unsigned char *dib, int size, int *width, in
         return NULL;
     out = rgb;
     for (y = 0; y < *height; y++) {
-        /* A positive height stores the rows bottom-up. */
-        row = pixels + (long)stride * ((int)word(dib + 8, 4) < 0 ? y : *height - 1 - y);
+        row = pixels + (long)stride * (topDown ? y : *height - 1 - y);
         for (x = 0; x < *width; x++, out += 3) {
             if (bits <= 8) {
                 index = row[x * bits / 8] >> (8 - bits - x * bits % 8) & ((1 << bits) - 1);
